@@ -19,7 +19,7 @@ Public Class CompanyData
                               End Sub)
             Try
                 ' Entry names are decoded with the system ANSI code page.
-                Using zip As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(CacheFilePath, System.Text.Encoding.Default)
+                Using zip As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(CacheFilePath, New Ionic.Zip.ReadOptions With {.Encoding = System.Text.Encoding.Default})
                     For Each e As Ionic.Zip.ZipEntry In zip
                         ' A failing entry is skipped so the remaining entries still unpack.
                         Try
