@@ -21,7 +21,7 @@ Public Class CompanyData
                 ' Entry names are decoded with the system ANSI code page.
                 Using zip As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(CacheFilePath, New Ionic.Zip.ReadOptions With {.Encoding = System.Text.Encoding.Default})
                     For Each e As Ionic.Zip.ZipEntry In zip
-                        ' A failing entry is skipped so the remaining entries still unpack.
+                        ' A failing entry is shown and skipped; the rest still unpack.
                         Try
                             ' Entries whose resolved path falls outside CompanyDataDir, such as
                             ' names containing "..\", are skipped before anything is written.
@@ -29,11 +29,12 @@ Public Class CompanyData
                                 Continue For
                             End If
                             If e.FileName.EndsWith("\") Then
-                                e.Extract(System.IO.Path.Combine(Common.CompanyDataDir, e.FileName), Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
+                                e.Extract(Common.CompanyDataDir, Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
                             Else
                                 e.Extract(Common.CompanyDataDir, Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
                             End If
                         Catch ex As Exception
+                            System.Windows.MessageBox.Show(ex.Message)
                         End Try
                     Next
                 End Using
