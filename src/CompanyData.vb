@@ -1,6 +1,6 @@
 Public Class CompanyData
     Friend Shared Sub Download(Company As String, Dispatcher As System.Windows.Threading.Dispatcher,
-                               ProccessBar As System.Windows.Controls.ProgressBar, ProccessText As System.Windows.Controls.TextBlock)
+                               ProgressBar As System.Windows.Controls.ProgressBar, ProgressText As System.Windows.Controls.TextBlock)
         IO.Directory.CreateDirectory(Common.CompanyDataDir)
 
         Dim FileUrl = String.Format(Common.HttpAPIUrl + "API/CompanyData.ashx?company={0}", Company)
@@ -14,8 +14,8 @@ Public Class CompanyData
         If DownloadFileHelper.CurrentStage = DownloadFileHelper.Stage.Finish Then
             CacheFilePath = DownloadFileHelper.CacheFilePath
             Dispatcher.Invoke(Sub()
-                                  ProccessBar.Value = 94
-                                  ProccessText.Text = "解压企业数据"
+                                  ProgressBar.Value = 94
+                                  ProgressText.Text = "解压企业数据"
                               End Sub)
             Try
                 ' Entry names are decoded with the system ANSI code page.
